@@ -155,7 +155,7 @@ Public Class FMOD
 
         Dim streamPtr As IntPtr
         Dim gch As GCHandle = GCHandle.Alloc(stringBytes, GCHandleType.Pinned)
-        streamPtr = New IntPtr(gch.AddrOfPinnedObject.ToInt32 + 4)
+        streamPtr = gch.AddrOfPinnedObject
         If gch.IsAllocated Then gch.Free()
 
         Return streamPtr
