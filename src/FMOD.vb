@@ -8,6 +8,7 @@ Public Class FMOD
     Private soundHandle As IntPtr = IntPtr.Zero
     Private currentSoundLength As Int32 = 0
     Private uPausePosition As UInteger
+    Private gch As GCHandle
 
 #Region "Interop-calls"
     ' Stream functions
@@ -58,6 +59,7 @@ Public Class FMOD
                 uPausePosition = getfmod_GetPosition(soundHandle)
                 getfmod_Stop(soundHandle)
                 getfmod_Close()
+                soundHandle = IntPtr.Zero
             End If
 
         Catch ex As Exception
@@ -134,17 +136,20 @@ Public Class FMOD
         ' The mode value from Play or PlayLoop goes to FSOUND_Stream_Open unchanged as its mode
         ' flags. Offset and length are 0.
         soundHandle = getfmod_Open(mStream, f, 0, 0)
+        ' The file name stays pinned until the native open has read it.
+        If gch.IsAllocated Then gch.Free()
         getfmod_Play(0, soundHandle)
     End Sub
 
     Private Sub stop_track()
-        ' IntPtr.Zero means no stream has been opened yet, so there is nothing to stop.
+        ' IntPtr.Zero means no stream is open, so there is nothing to stop.
         If soundHandle.ToInt32 > 0 Then
             ' The position is read before Stop, while the stream is still open.
             uPausePosition = getfmod_GetPosition(soundHandle)
             getfmod_Stop(soundHandle)
             getfmod_StreamClose(soundHandle)
             getfmod_Close()
+            soundHandle = IntPtr.Zero
         End If
     End Sub
 
@@ -154,9 +159,8 @@ Public Class FMOD
         Dim stringBytes As Byte() = System.Text.Encoding.Default.GetBytes(filename & vbNullChar)
 
         Dim streamPtr As IntPtr
-        Dim gch As GCHandle = GCHandle.Alloc(stringBytes, GCHandleType.Pinned)
+        gch = GCHandle.Alloc(stringBytes, GCHandleType.Pinned)
         streamPtr = gch.AddrOfPinnedObject
-        If gch.IsAllocated Then gch.Free()
 
         Return streamPtr
     End Function
