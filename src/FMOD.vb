@@ -90,22 +90,19 @@ Public Class FMOD
     Public ReadOnly Property Length1() As Integer
         Get
             ' Before the first Play, IntPtr.Zero is passed to the native call.
-            Dim i As Integer = getfmod_GetLength(soundHandle)
-            Return i
+            Return getfmod_GetLength(soundHandle)
         End Get
     End Property
 
     Public ReadOnly Property LengthMs() As Integer
         Get
-            Dim i As Integer = getfmod_GetLengthMS(soundHandle)
-            Return i
+            Return getfmod_GetLengthMS(soundHandle)
         End Get
     End Property
 
     Public Property Position() As UInteger
         Get
-            Dim i As UInteger = getfmod_GetPosition(soundHandle)
-            Return i
+            Return getfmod_GetPosition(soundHandle)
         End Get
 
         Set(ByVal Value As UInteger)
@@ -119,8 +116,7 @@ Public Class FMOD
     ''' </summary>
     Public ReadOnly Property DLLVersion() As Double
         Get
-            Dim i As Double = 1.3
-            Return i
+            Return 1.3
         End Get
     End Property
 
@@ -158,11 +154,8 @@ Public Class FMOD
         ' code page, not as UTF-16.
         Dim stringBytes As Byte() = System.Text.Encoding.Default.GetBytes(filename & vbNullChar)
 
-        Dim streamPtr As IntPtr
         gch = GCHandle.Alloc(stringBytes, GCHandleType.Pinned)
-        streamPtr = gch.AddrOfPinnedObject
-
-        Return streamPtr
+        Return gch.AddrOfPinnedObject
     End Function
 
 End Class
